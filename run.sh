@@ -4,8 +4,8 @@
 # with a fresh database and a free port, then runs the tests against it.
 set -eu
 cd "$(dirname "$0")"
-dpkg -s mono-fastcgi-server4 libmono-system-web4.0-cil libmono-sqlite4.0-cil nginx-light sqlite3 curl >/dev/null 2>&1 ||
-  { apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-fastcgi-server4 libmono-system-web4.0-cil libmono-sqlite4.0-cil nginx-light sqlite3 curl >/dev/null; }
+PKGS="mono-fastcgi-server4 libmono-system-web4.0-cil libmono-sqlite4.0-cil nginx-light sqlite3 curl"
+dpkg -s $PKGS >/dev/null 2>&1 || { apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $PKGS >/dev/null; }
 dotnet build src/App.vbproj -v q -nologo
 DB=$(sed -n 's/.*key="Database" value="\([^"]*\)".*/\1/p' src/web.config)
 STUBS=$PWD/stubs

@@ -20,11 +20,7 @@ Namespace HelpersAutoprov
         ' Counterpart of Crypt.AES: key is the session ID's MD5 hex, IV its first 16 characters.
         Public Shared Function DecryptString(data As String, sessionID As String) As String
             Dim strKey = Crypt.MD5.MD5Hash(sessionID, Crypt.MD5.MD5Format.Hex)
-            Dim bytes = Convert.FromBase64String(data)
-            Using oAes = System.Security.Cryptography.Aes.Create()
-                bytes = oAes.CreateDecryptor(Encoding.UTF8.GetBytes(strKey), Encoding.UTF8.GetBytes(strKey.Substring(0, 16))).TransformFinalBlock(bytes, 0, bytes.Length)
-            End Using
-            Return Encoding.UTF8.GetString(bytes)
+            Return New Crypt.AES(strKey, strKey.Substring(0, 16), 256, System.Security.Cryptography.CipherMode.CBC, Encoding.UTF8).DecryptData(data)
         End Function
     End Class
 

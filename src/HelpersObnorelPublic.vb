@@ -70,5 +70,10 @@ Namespace HelpersObnorelPublic.Crypt
             Dim bytes = oEncoding.GetBytes(data)
             Return Convert.ToBase64String(oAes.CreateEncryptor().TransformFinalBlock(bytes, 0, bytes.Length))
         End Function
+
+        Public Function DecryptData(data As String) As String
+            Dim bytes = Convert.FromBase64String(data)
+            Return oEncoding.GetString(oAes.CreateDecryptor().TransformFinalBlock(bytes, 0, bytes.Length))
+        End Function
     End Class
 End Namespace
