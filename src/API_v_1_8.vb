@@ -123,15 +123,11 @@ Friend Class API_v_1_8
         End If
 
         If strLicenseKey = "" Then
-            Dim error_Code As Integer = 701, strDescriptionAppend As String
-            strDescriptionAppend = "License key ""aid"" is empty"
-            XmlResponseError(error_Code, strDescriptionAppend)
+            XmlResponseError(701, "License key ""aid"" is empty")
             Exit Sub
         End If
         If strLicPhoneID = "" Then
-            Dim error_Code As Integer = 703, strDescriptionAppend As String
-            strDescriptionAppend = "Phone ID ""licid"" is empty"
-            XmlResponseError(error_Code, strDescriptionAppend)
+            XmlResponseError(703, "Phone ID ""licid"" is empty")
             Exit Sub
         End If
 
@@ -187,9 +183,7 @@ Friend Class API_v_1_8
         End If
 
         If strLicenseKey = "" Then
-            Dim error_Code As Integer = 701, strDescriptionAppend As String
-            strDescriptionAppend = "License key ""aid"" is empty"
-            XmlResponseError(error_Code, strDescriptionAppend)
+            XmlResponseError(701, "License key ""aid"" is empty")
             Exit Sub
         End If
 
@@ -215,9 +209,7 @@ Friend Class API_v_1_8
         End If
 
         If strLicenseKey = "" Then
-            Dim error_Code As Integer = 701, strDescriptionAppend As String
-            strDescriptionAppend = "License key ""aid"" is empty"
-            XmlResponseError(error_Code, strDescriptionAppend)
+            XmlResponseError(701, "License key ""aid"" is empty")
             Exit Sub
         End If
 
@@ -243,9 +235,7 @@ Friend Class API_v_1_8
         End If
 
         If strLicenseKey = "" Then
-            Dim error_Code As Integer = 701, strDescriptionAppend As String
-            strDescriptionAppend = "License key ""aid"" is empty"
-            XmlResponseError(error_Code, strDescriptionAppend)
+            XmlResponseError(701, "License key ""aid"" is empty")
             Exit Sub
         End If
 
@@ -288,15 +278,11 @@ Friend Class API_v_1_8
 
         Else
             If strAid = "" Then
-                Dim error_Code As Integer = 701, strDescriptionAppend As String
-                strDescriptionAppend = "License key ""aid"" is empty"
-                XmlResponseError(error_Code, strDescriptionAppend)
+                XmlResponseError(701, "License key ""aid"" is empty")
                 Exit Sub
             End If
             If strLicid = "" Then
-                Dim error_Code As Integer = 703, strDescriptionAppend As String
-                strDescriptionAppend = "Phone ID ""licid"" is empty"
-                XmlResponseError(error_Code, strDescriptionAppend)
+                XmlResponseError(703, "Phone ID ""licid"" is empty")
                 Exit Sub
             End If
         End If
@@ -328,9 +314,7 @@ Friend Class API_v_1_8
         End If
 
         If strLicenseKey = "" Then
-            Dim error_Code As Integer = 701, strDescriptionAppend As String
-            strDescriptionAppend = "License key ""aid"" is empty"
-            XmlResponseError(error_Code, strDescriptionAppend)
+            XmlResponseError(701, "License key ""aid"" is empty")
             Exit Sub
         End If
 
