@@ -133,15 +133,15 @@ Namespace AutoprovLibs.v2.Queries2
         ' The phone gets or keeps a seat when the licence is active and it holds one already or one is free.
         Public Shared Function ActivatePreparingLicense(licenseKey As String, phoneID As String, orderID As String) As Structures.API_Licensing.ResponseObjects.ActivatePreparingLicense
             Dim r = SqliteDb.Query("SELECT license_count, is_active, customer_number, license_date, scheme_guid, (SELECT COUNT(*) FROM ninja_keys_license_phones p WHERE p.license_key = l.license_key), (SELECT COUNT(*) FROM ninja_keys_license_phones p WHERE p.license_key = l.license_key AND phone_id = @p1) FROM ninja_keys_license l WHERE license_key = @p0", licenseKey, phoneID).Rows(0)
-            Dim tmpCodes As New Structures.API_Licensing.ResponseObjects.ActivatePreparingLicense With {
+            Dim oResponse As New Structures.API_Licensing.ResponseObjects.ActivatePreparingLicense With {
                 .LicenseCount = r(0), .CustomerNumber = r(2), .LicenseDate = CDate(r(3)), .SchemeGUID = r(4), .RegisteredItems = r(5),
                 .LicenseStatus = If(r(1) = "Y", AutoprovConsts.Enums.LicenseStatus.Active, AutoprovConsts.Enums.LicenseStatus.Inactive)}
-            tmpCodes.Registered = tmpCodes.LicenseStatus = AutoprovConsts.Enums.LicenseStatus.Active AndAlso (r(6) > 0 OrElse tmpCodes.RegisteredItems < tmpCodes.LicenseCount)
-            If tmpCodes.Registered AndAlso r(6) = 0 Then
+            oResponse.Registered = oResponse.LicenseStatus = AutoprovConsts.Enums.LicenseStatus.Active AndAlso (r(6) > 0 OrElse oResponse.RegisteredItems < oResponse.LicenseCount)
+            If oResponse.Registered AndAlso r(6) = 0 Then
                 SqliteDb.Execute("INSERT INTO ninja_keys_license_phones (license_key, phone_id, order_id, phone_status) VALUES (@p0, @p1, @p2, @p3)", licenseKey, phoneID, orderID, CInt(HelpersAutoprov.Enums.PhoneStatus.registerOk))
-                tmpCodes.RegisteredItems += 1
+                oResponse.RegisteredItems += 1
             End If
-            Return tmpCodes
+            Return oResponse
         End Function
 
         Public Shared Function ActivateLicense(licenseKey As String) As Boolean
